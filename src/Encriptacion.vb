@@ -8,7 +8,7 @@ Module Encriptacion
 
 		Dim IV() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes("<IV-8CH>")
 
-		Dim Key() As Byte = Convert.FromBase64String("<TRIPLEDES_KEY_BASE64>")
+		Dim Key() As Byte = Convert.FromBase64String("83WpamQBIGxmOmsBM4oG2mWtTBvJD9l/")
 
 		' Get the bytes of the string
 
@@ -29,7 +29,7 @@ Module Encriptacion
 
 		Dim IV() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes("<IV-8CH>")
 
-		Dim Key() As Byte = Convert.FromBase64String("<TRIPLEDES_KEY_BASE64>")
+		Dim Key() As Byte = Convert.FromBase64String("83WpamQBIGxmOmsBM4oG2mWtTBvJD9l/")
 
 		Dim bytesToDeCrypted As Byte() = Convert.FromBase64String(Input)
 

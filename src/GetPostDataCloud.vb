@@ -9,6 +9,7 @@ Imports System.Net
 Module GetPostDataCloud
 
 	Private Sub Log(ByVal message As String)
+		IO.File.AppendAllText("C:\SWLogContadorImpresoras.txt", DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss tt") & " " & message & Environment.NewLine)
 	End Sub
 
 	Public Sub LecturaMaquinasParque(idParque As String, tokenEncriptado As String)
@@ -238,6 +239,15 @@ Namespace JsonModelsCloud
 	Public Class Maquinas
 		Public Property maquinas As Maquina()
 		Public Property intervalo As Integer
+	End Class
+
+	Public Class Maquina
+		Public Property id As Integer
+		Public Property ip As String
+		Public Property oids As Oid()
+	End Class
+
+	Public Class User
 	End Class
 
 	Public Class Oid
