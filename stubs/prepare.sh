@@ -13,8 +13,9 @@ if ! dpkg -s $paquetes >/dev/null 2>&1; then
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $paquetes >/dev/null
 fi
 
+# The CA is named anew each time: Mono's store names a certificate by its subject.
 if [ ! -f run/server.pfx ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=ServicioWindows stand-in CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=ServicioWindows stand-in CA $(date +%s)" \
     -keyout run/ca.key -out run/ca.crt 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=api.servidor.example" \
     -keyout run/server.key -out run/server.csr 2>/dev/null
