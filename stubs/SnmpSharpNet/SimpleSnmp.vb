@@ -1,6 +1,7 @@
 ' Stand-in for the SnmpSharpNet library (no registry serves it): only the members that the service
 ' calls. The SNMP work is handed to net-snmp's tools (Debian's package snmp), version 2c.
 Imports System.Net
+Imports System.Text.RegularExpressions
 
 Public Enum SnmpVersion
     Ver1
@@ -79,26 +80,18 @@ Public Class SimpleSnmp
         inicio.UseShellExecute = False
         inicio.RedirectStandardOutput = True
         inicio.RedirectStandardError = True
-        Dim lineas As New List(Of KeyValuePair(Of String, String))
+        Dim resultado As New Dictionary(Of Oid, AsnType)
         Using proceso = Process.Start(inicio)
             Dim salida = proceso.StandardOutput.ReadToEnd()
             proceso.StandardError.ReadToEnd()
             proceso.WaitForExit()
             If proceso.ExitCode <> 0 Then Return Nothing
-            For Each linea In salida.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                If linea.StartsWith(".") Then
-                    Dim espacio = (linea & " ").IndexOf(" "c)
-                    lineas.Add(New KeyValuePair(Of String, String)(linea.Substring(0, espacio), linea.Substring(Math.Min(espacio + 1, linea.Length))))
-                ElseIf lineas.Count > 0 Then
-                    Dim ultima = lineas(lineas.Count - 1)
-                    lineas(lineas.Count - 1) = New KeyValuePair(Of String, String)(ultima.Key, ultima.Value & vbLf & linea)
-                End If
+            For Each entrada In Regex.Split(salida.TrimEnd(), "\n(?=\.)")
+                Dim espacio = (entrada & " ").IndexOf(" "c)
+                Dim valor = entrada.Substring(Math.Min(espacio + 1, entrada.Length))
+                If entrada.StartsWith(".") AndAlso Not valor.StartsWith("No more variables left in this MIB View") Then resultado.Add(New Oid(entrada.Substring(0, espacio)), New AsnType(valor))
             Next
         End Using
-        Dim resultado As New Dictionary(Of Oid, AsnType)
-        For Each par In lineas
-            If Not par.Value.StartsWith("No more variables left in this MIB View") Then resultado.Add(New Oid(par.Key), New AsnType(par.Value))
-        Next
         Return If(resultado.Count > 0, resultado, Nothing)
     End Function
 End Class
