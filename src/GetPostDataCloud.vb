@@ -144,8 +144,11 @@ Module GetPostDataCloud
 
 			End If
 		Catch Excp As Nemiro.OAuth.RequestException
+			Log("Error en ObtenerDatos: " & Excp.Message)
 		Catch ExpWeb As System.Net.WebException
+			Log("Error en ObtenerDatos: " & ExpWeb.Message)
 		Catch Ex As Exception
+			Log("Error en ObtenerDatos: " & Ex.Message)
 		End Try
 
 		Return Nothing

@@ -73,7 +73,7 @@ Public Class ProjectInstaller
 
         ' Modificar un valor de la sección "appSettings"
         conf.AppSettings.Settings.Add("Parque", Context.Parameters("SETUPTXTIDPARQUE"))
-        conf.AppSettings.Settings.Add("Token", Encriptacion.Encriptar(token))
+        conf.AppSettings.Settings.Add("Token", Encriptacion.Encriptar(If(token, "")))
         ' Guardar los cambios en el archivo de configuración
         conf.Save()
 
@@ -121,12 +121,12 @@ Public Class ProjectInstaller
         Dim serviceController As New ServiceController()
         serviceController.ServiceName = Me.ServiceInstaller1.ServiceName
 
-        ' WaitForStatus has no timeout. A start failure is rethrown, so the install reports the
-        ' failure.
+        ' WaitForStatus gives up after 30 seconds. A start failure or timeout is rethrown, so the
+        ' install reports the failure.
         If serviceController.Status = ServiceControllerStatus.Stopped Then
             Try
                 serviceController.Start()
-                serviceController.WaitForStatus(ServiceControllerStatus.Running)
+                serviceController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             Catch ex As Exception
                 ' Manejar el error de inicio del servicio si es necesario
                 Throw

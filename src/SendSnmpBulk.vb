@@ -127,6 +127,9 @@ Module SendSnmpBulk
         Catch ex As Exception
             WriteToFile(ex.Message)
             Console.WriteLine("Error al enviar el correo: " & ex.Message)
+        Finally
+            mailMessage.Dispose()
+            smtpClient.Dispose()
         End Try
     End Sub
 

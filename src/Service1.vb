@@ -54,11 +54,11 @@ Public Class Service1
     Protected Overrides Sub OnStart(ByVal args() As String)
         Dim ProximaLectura = ConfigurationManager.AppSettings("ProximaLectura")
         ' This literal marks that no reading has been scheduled yet. The stored value is written
-        ' as dd-MM-yyyy HH:mm and parsed here with the current culture.
+        ' and parsed here as dd-MM-yyyy HH:mm, whatever the current culture.
         If Not ProximaLectura = "dd/MM/yyyy HH:mm" Then
             ' A reading time that passed while the service was stopped is caught up right away.
             ' This happens synchronously inside OnStart.
-            If Date.Now > Convert.ToDateTime(ProximaLectura) Then
+            If Date.Now > Date.ParseExact(ProximaLectura, "dd-MM-yyyy HH:mm", Globalization.CultureInfo.InvariantCulture) Then
                 GetPostDataCloud.LecturaMaquinasParque(ConfigurationManager.AppSettings("Parque"), ConfigurationManager.AppSettings("Token"))
             End If
         End If
@@ -112,7 +112,7 @@ Public Class Service1
             Dim schedule As String = String.Format("{0} day(s) {1} hour(s) {2} minute(s) {3} seconds(s)", timeSpan.Days, timeSpan.Hours, timeSpan.Minutes, timeSpan.Seconds)
 
             ' OnStart reads this value to detect a missed reading.
-            SetAppSettings("ProximaLectura", scheduledTime.ToString("dd-MM-yyyy HH:mm"))
+            SetAppSettings("ProximaLectura", scheduledTime.ToString("dd-MM-yyyy HH:mm", Globalization.CultureInfo.InvariantCulture))
 
             'Get the difference in Milliseconds between the Scheduled and Current Time.
             Dim dueTime As Integer = Convert.ToInt32(timeSpan.TotalMilliseconds)

@@ -9,15 +9,16 @@ Imports Xunit
 Public Class ServicioTests
 
     ''' <summary>
-    ''' Runs ScheduleService in a new domain whose own .config, which ConfigurationManager.AppSettings
-    ''' reads, holds these appSettings (Mono reads that section once a process), and returns
+    ''' Runs ScheduleService (or accion) in a new domain whose own .config, which
+    ''' ConfigurationManager.AppSettings reads, holds these appSettings (Mono reads that section
+    ''' once a process), and returns
     ''' ProximaLectura as ScheduleService stored it in ServicioWindows.exe.config.
     ''' </summary>
-    Private Shared Function Programar(ajustes As String) As Date
+    Private Shared Function Programar(ajustes As String, Optional accion As CrossAppDomainDelegate = Nothing) As Date
         Dim propia = Path.GetTempFileName()
         File.WriteAllText(propia, "<configuration><appSettings>" & ajustes & "</appSettings></configuration>")
         Dim dominio = AppDomain.CreateDomain("servicio", Nothing, New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = propia})
-        dominio.DoCallBack(AddressOf Planificar)
+        dominio.DoCallBack(If(accion, AddressOf Planificar))
         AppDomain.Unload(dominio)
         Dim conf = ConfigurationManager.OpenExeConfiguration(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServicioWindows.exe"))
         Return Date.ParseExact(conf.AppSettings.Settings("ProximaLectura").Value, "dd-MM-yyyy HH:mm", CultureInfo.InvariantCulture)
@@ -25,6 +26,12 @@ Public Class ServicioTests
 
     Private Shared Sub Planificar()
         Call New Service1().ScheduleService()
+    End Sub
+
+    ''' <summary>OnStart as the service manager calls it, on a month-first culture.</summary>
+    Private Shared Sub ArrancarEnIngles()
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+        GetType(Service1).GetMethod("OnStart", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(New Service1(), {New String() {}})
     End Sub
 
     <Fact>
@@ -38,6 +45,10 @@ Public Class ServicioTests
     Public Sub IntervaloGuardaProximaLecturaTrasLosMinutos()
         Dim antes = Date.Now
         Dim proxima = Programar("<add key=""Mode"" value=""INTERVAL"" /><add key=""IntervalMinutes"" value=""90"" />")
+        Assert.InRange(proxima, antes.AddMinutes(89), Date.Now.AddMinutes(90))
+        ' A stored day above 12 still starts the service on a month-first culture.
+        Dim guardada = "28-12-" & (Date.Now.Year + 1) & " 08:00"
+        proxima = Programar("<add key=""Mode"" value=""INTERVAL"" /><add key=""IntervalMinutes"" value=""90"" /><add key=""ProximaLectura"" value=""" & guardada & """ />", AddressOf ArrancarEnIngles)
         Assert.InRange(proxima, antes.AddMinutes(89), Date.Now.AddMinutes(90))
     End Sub
 
