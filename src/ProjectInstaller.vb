@@ -113,7 +113,7 @@ Public Class ProjectInstaller
                 MsgBox(txtResult.ToString(), MsgBoxStyle.Information + MsgBoxStyle.SystemModal + 131072, "Comprobando impresora " & Context.Parameters("SETUPTXTIPTEST"))
             Catch ex As Exception
                 ' Errors in the checks are only shown, and installation continues.
-                MsgBox(ex.ToString(), 16 + 4096 + 65536)
+                MsgBox(ex.ToString(), MsgBoxStyle.Critical + MsgBoxStyle.SystemModal + MsgBoxStyle.MsgBoxSetForeground)
             End Try
         End If
 

@@ -143,9 +143,9 @@ Public Class Service1
             ' Runs after ScheduleService, so it cancels the newly created retry timer.
             RetrySchedular.Change(Timeout.Infinite, Timeout.Infinite)
         Catch ex As Exception
-            ' Retries after 300000 ms (5 minutes). The retry only recomputes the schedule and does
+            ' Retries after RetryInterval minutes. The retry only recomputes the schedule and does
             ' not repeat the reading.
-            RetrySchedular.Change(300000, Timeout.Infinite)
+            RetrySchedular.Change(TimeSpan.FromMinutes(RetryInterval), Timeout.InfiniteTimeSpan)
         End Try
 
     End Sub
