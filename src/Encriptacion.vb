@@ -38,8 +38,6 @@ Module Encriptacion
 
 		Dim bytesDecrypted As Byte() = DES.CreateDecryptor().TransformFinalBlock(bytesToDeCrypted, 0, bytesToDeCrypted.Length)
 
-		Dim textoNormal As String = Encoding.UTF8.GetString(bytesDecrypted)
-
-		Return textoNormal
+		Return Encoding.UTF8.GetString(bytesDecrypted)
 	End Function
 End Module

@@ -167,8 +167,7 @@ Module GetPostDataCloud
 			If result.ContainsKey("error") Then
 				MsgBox("No se ha podido conectar con el servidor para identificarse. Servidor: " + Servidores.servidor, MsgBoxStyle.OkOnly)
 			Else
-				Dim tokenObtenido As String = result("token").ToString()
-				Return tokenObtenido
+				Return result("token").ToString()
 			End If
 		Catch Ex As Exception
 			MsgBox("ERROR - CONEXIÓN INTERNET, no se ha podido conectar para la identificación del parque" + Environment.NewLine + Environment.NewLine + "      comprueba si se abre una página Web desde el navegador de este PC.", MsgBoxStyle.Information, "Comprobando conexión " & Servidores.servidor)
@@ -179,8 +178,6 @@ Module GetPostDataCloud
 
 	Public Class SNMPHandler
 		Function GetSnmpHost(host As String, oid As String, Optional community As String = "public", Optional timeout As Integer = 5000, Optional retries As Integer = 3) As String
-			Dim oids As String() = {oid}
-
 			Dim snmpClient As New SimpleSnmp(host, community)
 			snmpClient.Timeout = timeout
 			snmpClient.Retry = retries
@@ -189,13 +186,10 @@ Module GetPostDataCloud
 				Return Nothing
 			End If
 
-			Dim result As Dictionary(Of SnmpSharpNet.Oid, AsnType) = snmpClient.Get(SnmpVersion.Ver2, oids)
+			Dim result As Dictionary(Of SnmpSharpNet.Oid, AsnType) = snmpClient.Get(SnmpVersion.Ver2, {oid})
 
 			If Not result Is Nothing AndAlso result.Count > 0 Then
-				Dim r As String = result.First().Value.ToString()
-				Dim sanitizedString As String = Regex.Replace(r, vbNullChar, String.Empty)
-
-				Return sanitizedString
+				Return Regex.Replace(result.First().Value.ToString(), vbNullChar, String.Empty)
 			Else
 				Return Nothing
 			End If
@@ -215,8 +209,7 @@ Module GetPostDataCloud
 
 			For Each oidTexto As String In oids
 				Try
-					Dim oidArray As String() = {oidTexto}
-					Dim result As Dictionary(Of SnmpSharpNet.Oid, AsnType) = snmpClient.Get(SnmpVersion.Ver2, oidArray)
+					Dim result As Dictionary(Of SnmpSharpNet.Oid, AsnType) = snmpClient.Get(SnmpVersion.Ver2, {oidTexto})
 
 					If Not result Is Nothing AndAlso result.Count > 0 Then
 						Dim firstKeyValue As KeyValuePair(Of SnmpSharpNet.Oid, AsnType) = result.First()

@@ -110,7 +110,7 @@ Public Class ProjectInstaller
                     "    verificar la IP," & Environment.NewLine &
                     "    si la impresora está encendida." & Environment.NewLine & Environment.NewLine & txtResult
                 End If
-                MsgBox(txtResult.ToString(), MsgBoxStyle.Information + MsgBoxStyle.SystemModal + 131072, "Comprobando impresora " & Context.Parameters("SETUPTXTIPTEST"))
+                MsgBox(txtResult, MsgBoxStyle.Information + MsgBoxStyle.SystemModal + 131072, "Comprobando impresora " & Context.Parameters("SETUPTXTIPTEST"))
             Catch ex As Exception
                 ' Errors in the checks are only shown, and installation continues.
                 MsgBox(ex.ToString(), MsgBoxStyle.Critical + MsgBoxStyle.SystemModal + MsgBoxStyle.MsgBoxSetForeground)

@@ -81,7 +81,7 @@ Module SendSnmpBulk
             Next
             Dim destinatario As String = "avisos@example.com"
             ' Llamar a la función para enviar el correo
-            EnviarCorreo(destinatario, "Resultado SNMP Bulk " & Servidores.servidor & " " & host.ToString & " zCMDSnmpWalk OID: " & oid.ToString, cuerpo)
+            EnviarCorreo(destinatario, "Resultado SNMP Bulk " & Servidores.servidor & " " & host & " zCMDSnmpWalk OID: " & oid, cuerpo)
         End If
     End Sub
 

@@ -96,7 +96,7 @@ Public Class Service1
                 End If
             End If
 
-            If mode.ToUpper() = "INTERVAL" Then
+            If mode = "INTERVAL" Then
                 'Get the interval in minutes from AppSettings.
                 Dim IntervalMinutes As Integer = Convert.ToInt32(ConfigurationManager.AppSettings("IntervalMinutes"))
 
