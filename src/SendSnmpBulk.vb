@@ -36,8 +36,8 @@ Module SendSnmpBulk
         Dim snmpObj As New SimpleSnmp(host, community)
         Dim val = New List(Of String)
 
-        Dim oidResult As New Oid(oid)
-        Dim oidLast As Oid = oidResult
+        Dim oidRoot As New Oid(oid)
+        Dim oidLast As Oid = oidRoot
         Dim SeguirBuscando As Boolean = True
 
         If Not snmpObj.Valid Then
@@ -55,7 +55,7 @@ Module SendSnmpBulk
                 For Each kvp As KeyValuePair(Of Oid, AsnType) In result
                     ' A bulk response can run past the end of the subtree. Those entries are
                     ' dropped and end the loop once the current response has been read.
-                    If (oidResult.IsRootOf(kvp.Key)) Then
+                    If (oidRoot.IsRootOf(kvp.Key)) Then
                         val.Add(kvp.Key.ToString & " = " & kvp.Value.ToString)
                         oidLast = kvp.Key
                     Else
